@@ -33,9 +33,64 @@ Module Module1
 
     Public GSConnectedNumber As Int32
 
-    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
+    ''' <summary>
+    ''' Reads Key from [Section] of the INI file into lpReturnedString, cut to nSize - 1
+    ''' characters; a missing key or file gives lpDefault. Returns the number of characters copied.
+    ''' </summary>
+    Public Function GetPrivateProfileString(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByRef lpReturnedString As String, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
+        Dim Value As String = lpDefault
+        Dim Lines As List(Of String) = ReadIniLines(lpFileName)
+        Dim Index As Int32 = FindIniKey(Lines, lpApplicationName, lpKeyName, 0)
+        If Index >= 0 Then Value = Lines(Index).Substring(Lines(Index).IndexOf("="c) + 1).Trim()
+        If Value.Length > nSize - 1 Then Value = Value.Substring(0, nSize - 1)
+        lpReturnedString = Value
+        Return Value.Length
+    End Function
 
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
+    ''' <summary>
+    ''' Sets Key in [Section] of the INI file, adding the key, the section or the file when missing.
+    ''' Returns 1 when the file was written.
+    ''' </summary>
+    Public Function WritePrivateProfileString(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
+        Dim Lines As List(Of String) = ReadIniLines(lpFileName)
+        Dim SectionEnd As Int32
+        Dim Index As Int32 = FindIniKey(Lines, lpApplicationName, lpKeyName, SectionEnd)
+        If Index >= 0 Then
+            Lines(Index) = lpKeyName & "=" & lpString
+        ElseIf SectionEnd >= 0 Then
+            Lines.Insert(SectionEnd, lpKeyName & "=" & lpString)
+        Else
+            Lines.Add("[" & lpApplicationName & "]")
+            Lines.Add(lpKeyName & "=" & lpString)
+        End If
+        File.WriteAllLines(lpFileName, Lines)
+        Return 1
+    End Function
+
+    Private Function ReadIniLines(ByVal FileName As String) As List(Of String)
+        If Not File.Exists(FileName) Then Return New List(Of String)
+        Return New List(Of String)(File.ReadAllLines(FileName))
+    End Function
+
+    ''' <summary>
+    ''' Returns the line index of Key in [Section], or -1. SectionEnd gets the index just past the
+    ''' section's last key, or -1 when the section is missing. Names are matched without case.
+    ''' </summary>
+    Private Function FindIniKey(ByVal Lines As List(Of String), ByVal Section As String, ByVal Key As String, ByRef SectionEnd As Int32) As Int32
+        Dim InSection As Boolean = False
+        SectionEnd = -1
+        For i As Int32 = 0 To Lines.Count - 1
+            Dim Line As String = Lines(i).Trim()
+            If Line.StartsWith("[") AndAlso Line.EndsWith("]") Then
+                InSection = String.Equals(Line.Substring(1, Line.Length - 2).Trim(), Section, StringComparison.OrdinalIgnoreCase)
+                If InSection Then SectionEnd = i + 1
+            ElseIf InSection AndAlso Line.Contains("=") Then
+                SectionEnd = i + 1
+                If String.Equals(Line.Substring(0, Line.IndexOf("="c)).Trim(), Key, StringComparison.OrdinalIgnoreCase) Then Return i
+            End If
+        Next
+        Return -1
+    End Function
 
     ''' <summary>
     ''' The INI file is read from the folder of the running executable, not the working directory.
@@ -438,7 +493,7 @@ Module Module1
         UpdateSQL("ALTER table MEMB_INFO add DALBERENVipMoney Int default(0) NOT NULL")
         UpdateSQL("ALTER table MEMB_INFO add DALBERENVipDays Int default(0) NOT NULL")
 
-        WritePrivateProfileString("RenvaNia", "RenvaNiaInstalled", "1", Path)
+        WritePrivateProfileString("Common", "DALBERENInstalled", "1", Path)
     End Sub
 
     Public Sub SaveLogs()
