@@ -347,7 +347,9 @@ Public Class SocketThread
                 Dim TempForReceive As Byte() = ASCIIEncoding.UTF8.GetBytes("")
                 If Info.Socket.Available = 0 Then 'Hay que verificar la conexion
 
-                    Info.Socket.Receive(TempForReceive) 'Por si la conexion lleva imcompleta
+                    ' Waits for data or a close. A zero-length Receive returns at once under Mono
+                    ' whenever the thread is interrupted (a GC), which read as a close.
+                    Info.Socket.Poll(-1, SelectMode.SelectRead) 'Por si la conexion lleva imcompleta
                     If Info.Socket.Connected = False Then
                         RaiseEvent ConexionTerminada(IDReal)
                         Exit Do

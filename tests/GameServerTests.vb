@@ -22,6 +22,11 @@ Public Class GameServerTests
 
     <Fact>
     Public Sub LinkIsAnsweredWithTheLicenceState()
+        ' An idle link outlasts the runtime's pauses (each GC interrupts the waiting thread).
+        For i As Integer = 1 To 5
+            GC.Collect()
+            Threading.Thread.Sleep(50)
+        Next
         ' This machine's MAC is not in the table, so Active() is False.
         Assert.Equal("GS Return!", Setup.Ask(Client, "SCFLINK"))
         Assert.Equal("GS Return!", Setup.Ask(Client, "--SCFRELINK"))

@@ -86,7 +86,7 @@ Friend Module Setup
         End While
         Thread.Sleep(300)
         Dim Data(Client.Available - 1) As Byte
-        Client.GetStream().Read(Data, 0, Data.Length)
+        If Data.Length > 0 Then Client.GetStream().Read(Data, 0, Data.Length)
         Return Data
     End Function
 

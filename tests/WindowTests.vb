@@ -17,16 +17,23 @@ Public Class WindowTests
         End Using
     End Sub
 
+    ''' <summary>Load runs Start, whose licence check ends the program here: tests begin behind it.</summary>
+    Private Shared Sub SkipLoad(ByVal Form As Form1)
+        GetType(Form).GetEvent("Load").RemoveEventHandler(Form, [Delegate].CreateDelegate(GetType(EventHandler), Form, "Form1_Load"))
+    End Sub
+
     <Fact>
     Public Sub StatusBarFollowsLinksAndCloses()
+        ' What the listener hands to the window (UpdateTextMethod) for each link and close.
         Dim Form As Form1 = RenvaNia.My.MyProject.Forms.Form1
         Module1.GSConnectedNumber = 0
         Form.UpdateTextMethod("55814", "gs", New String() {"SCFLINK", "--SCFRELINK"})
         Assert.Equal("ACTIVE MODE", Form.StatusBar.Text)
         Assert.Equal("2", Form.ConnectedNumber.Text)
-        Assert.Contains("Connection Linked", Form.RecvText.Text)
+        Assert.Contains("[GameServer:55814] {gs} Connection Linked", Form.RecvText.Text)
         Form.UpdateTextMethod("55814", "gs", New String() {"SCFCLOSED"})
         Assert.Equal("ACTIVE MODE", Form.StatusBar.Text)
+        ' The counter never goes below zero.
         Form.UpdateTextMethod("55814", "gs", New String() {"SCFCLOSED", "SCFCLOSED"})
         Assert.Equal("STANDBY MODE", Form.StatusBar.Text)
         Assert.Equal("0", Form.ConnectedNumber.Text)
@@ -42,10 +49,7 @@ Public Class WindowTests
         GetType(Form1).GetMethod("Form1_Resize", Handlers).Invoke(Form, New Object() {Form, EventArgs.Empty})
         Assert.False(Form.Visible)
         Assert.True(Form.NotifyIcon1.Visible)
-        ' Showing the form raises Load, which runs Start and its licence check: the test begins
-        ' behind it.
-        Dim Load As EventInfo = GetType(Form).GetEvent("Load")
-        Load.RemoveEventHandler(Form, [Delegate].CreateDelegate(GetType(EventHandler), Form, "Form1_Load"))
+        SkipLoad(Form)
         GetType(Form1).GetMethod("NotifyIcon1_MouseClick", Handlers).
             Invoke(Form, New Object() {Form.NotifyIcon1, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
         Assert.Equal(FormWindowState.Normal, Form.WindowState)
