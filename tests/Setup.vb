@@ -14,7 +14,7 @@ Friend Module Setup
 
     ''' <summary>Writes Text as a new INI file, points the program at it and returns its path.</summary>
     Function WriteIni(ByVal Text As String) As String
-        Dim File As String = IO.Path.Combine(IO.Path.GetTempPath(), "RenvaNia-" & Guid.NewGuid().ToString("N") & ".ini")
+        Dim File As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RenvaNia-" & Guid.NewGuid().ToString("N") & ".ini")
         IO.File.WriteAllText(File, Text)
         Module1.Path = File
         Return File
@@ -35,7 +35,7 @@ Friend Module Setup
     Sub UseDatabase()
         If Not DatabaseStarted Then
             Dim Port As Integer = FreePort()
-            Dim File As String = IO.Path.Combine(IO.Path.GetTempPath(), "RenvaNia-" & Guid.NewGuid().ToString("N") & ".db")
+            Dim File As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RenvaNia-" & Guid.NewGuid().ToString("N") & ".db")
             Dim Server As New Thread(Sub() SqlServer.Program.Main(New String() {Port.ToString(), File}))
             Server.IsBackground = True
             Server.Start()

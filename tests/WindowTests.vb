@@ -17,11 +17,6 @@ Public Class WindowTests
         End Using
     End Sub
 
-    ''' <summary>Load runs Start, whose licence check ends the program here: tests begin behind it.</summary>
-    Private Shared Sub SkipLoad(ByVal Form As Form1)
-        GetType(Form).GetEvent("Load").RemoveEventHandler(Form, [Delegate].CreateDelegate(GetType(EventHandler), Form, "Form1_Load"))
-    End Sub
-
     <Fact>
     Public Sub StatusBarFollowsLinksAndCloses()
         ' What the listener hands to the window (UpdateTextMethod) for each link and close.
@@ -49,7 +44,9 @@ Public Class WindowTests
         GetType(Form1).GetMethod("Form1_Resize", Handlers).Invoke(Form, New Object() {Form, EventArgs.Empty})
         Assert.False(Form.Visible)
         Assert.True(Form.NotifyIcon1.Visible)
-        SkipLoad(Form)
+        ' Showing the form raises Load, which runs Start, whose licence check ends the program
+        ' here: the test begins behind it.
+        GetType(Form).GetEvent("Load").RemoveEventHandler(Form, [Delegate].CreateDelegate(GetType(EventHandler), Form, "Form1_Load"))
         GetType(Form1).GetMethod("NotifyIcon1_MouseClick", Handlers).
             Invoke(Form, New Object() {Form.NotifyIcon1, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
         Assert.Equal(FormWindowState.Normal, Form.WindowState)
