@@ -344,7 +344,6 @@ Public Class SocketThread
 
         Do While Info.Socket.Connected = True
             Try
-                Dim TempForReceive As Byte() = ASCIIEncoding.UTF8.GetBytes("")
                 If Info.Socket.Available = 0 Then 'Hay que verificar la conexion
 
                     ' Waits for data or a close. A zero-length Receive returns at once under Mono
