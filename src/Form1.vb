@@ -73,18 +73,18 @@ Public Class Form1
         For i = 0 To Str.Length - 1
             ' A leading "--" is removed before matching, so "--SCFLINK" is handled the same as
             ' "SCFLINK".
-            If Str(i).Substring(0, 2) = "--" Then Str(i) = Str(i).Substring(2)
-            ' Entries whose first character is Chr(0) are skipped.
-            If Not Str(i)(0) = Nothing Then
-                If Str(i).Substring(0, 7) = "SCFLINK" Then
+            If Strings.Left(Str(i), 2) = "--" Then Str(i) = Str(i).Substring(2)
+            ' Empty entries and entries whose first character is Chr(0) are skipped.
+            If Not Str(i) = "" AndAlso Not Str(i)(0) = Nothing Then
+                If Strings.Left(Str(i), 7) = "SCFLINK" Then
                     RecvText.Text += TimeString() + "[GameServer:" + Port + "] {" + From + "} Connection Linked"
                     RecvText.Text += vbCrLf
                     ChangeStatus(True)
-                ElseIf Str(i).Substring(0, 9) = "SCFRELINK" Then
+                ElseIf Strings.Left(Str(i), 9) = "SCFRELINK" Then
                     RecvText.Text += TimeString() + "[GameServer:" + Port + "] {" + From + "} Re-Connection Request"
                     RecvText.Text += vbCrLf
                     ChangeStatus(True)
-                ElseIf Str(i).Substring(0, 9) = "SCFCLOSED" Then
+                ElseIf Strings.Left(Str(i), 9) = "SCFCLOSED" Then
                     RecvText.Text += TimeString() + "[GameServer:" + Port + "] {" + From + "} Connection Closed"
                     RecvText.Text += vbCrLf
                     ChangeStatus(False)

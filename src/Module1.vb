@@ -451,13 +451,13 @@ Module Module1
                 Case 4
                     Priority = 128
                 Case 5
-                    Priority = 255
+                    Priority = 256
                 Case Else
                     Priority = 32
             End Select
 
-            ' The process is set to AboveNormal whatever level was configured.
-            Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.AboveNormal
+            ' The process is set to the configured level.
+            Process.GetCurrentProcess.PriorityClass = Priority
 
             ' Install runs only when the value read is 0. A missing key uses the default "1" and
             ' skips it.

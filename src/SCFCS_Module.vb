@@ -47,7 +47,7 @@ Module SCFCS_Module
         Dim j As Integer
         Dim k As Integer
         ' Reallocating drops every server from an earlier load.
-        ReDim Servers(21, 20)
+        ReDim Servers(20, 19)
         ConexionCS.ServerVisibleCount = 0
         ConexionCS.ServerCount = Val(ReadIni("SCFCS", "SCFCSServerCount", "0", Path))
         ConexionCS.Priority = Val(ReadIni("SCFCS", "SCFCSPriority", "2", Path))
@@ -65,8 +65,9 @@ Module SCFCS_Module
             ' A missing port key gives port 0.
             GSPort = Val(ReadIni("SCFServer " & i, "SCFCSGSPort", "", Path))
             GsShow = Val(ReadIni("SCFServer " & i, "SCFCSGSShow", "1", Path)) <> 0
-            If GsShow Then ConexionCS.ServerVisibleCount += 1
             ' A later section with the same index pair replaces the earlier entry.
+            If Not Servers(GSIndex, GSSubIndex) Is Nothing AndAlso Servers(GSIndex, GSSubIndex).Show Then ConexionCS.ServerVisibleCount -= 1
+            If GsShow Then ConexionCS.ServerVisibleCount += 1
             Servers(GSIndex, GSSubIndex) = New ServerInfo(GSIpAddress, GSPort, GsShow)
             Form1.RecvText.Text &= TimeString() & "[SCFCS] Server " & GSIndex & ":" & GSSubIndex & " " & GSIpAddress & ":" & GSPort & " Show: " & GsShow & vbNewLine
         Next
@@ -75,8 +76,8 @@ Module SCFCS_Module
         Length = 7 + 4 * ConexionCS.ServerVisibleCount
         Offset = 0
         ReDim ConexionCS.SendServerInfo(Length - 1)
-        ' The total length and the visible count each go into a single byte of the header.
-        Buffer.BlockCopy(New Byte() {&HC2, 0, Length, &HF4, 6, 0, ConexionCS.ServerVisibleCount}, 0, ConexionCS.SendServerInfo, 0, 7)
+        ' The total length and the visible count each go into two bytes of the header, high byte first.
+        Buffer.BlockCopy(New Byte() {&HC2, Length >> 8, Length And &HFF, &HF4, 6, ConexionCS.ServerVisibleCount >> 8, ConexionCS.ServerVisibleCount And &HFF}, 0, ConexionCS.SendServerInfo, 0, 7)
         Offset = 7
         ' Entries are written in index order, not in INI section order.
         For j = 0 To 20

@@ -32,6 +32,7 @@ Public Class SocketThread
         On Error Resume Next
         tcpLsn = New TcpListener(CInt(PuertoDeEscucha))
         tcpLsn.Start()
+        If Err.Number <> 0 Then Exit Sub
         tcpThd = New Thread(AddressOf EsperarClientedb)
         tcpThd.Start()
     End Sub
@@ -40,6 +41,7 @@ Public Class SocketThread
         On Error Resume Next
         tcpLsn = New TcpListener(CInt(PuertoDeEscucha))
         tcpLsn.Start()
+        If Err.Number <> 0 Then Exit Sub
         tcpThd = New Thread(AddressOf EsperarClienteCS)
         tcpThd.Start()
     End Sub
@@ -59,15 +61,17 @@ Public Class SocketThread
     Public Sub Cerrar()
         On Error Resume Next
         Dim Info As InfoDeUnCliente
-        Dim List As IEnumerator = Clientes.Values.GetEnumerator
+        SyncLock Me
+            Dim List As IEnumerator = Clientes.Values.GetEnumerator
 
-        Do While List.MoveNext
-            Info = List.Current
-            Cerrar(Info.Socket.RemoteEndPoint)
-        Loop
-        If TypeOf List Is IDisposable Then
-            TryCast(List, IDisposable).Dispose()
-        End If
+            Do While List.MoveNext
+                Info = List.Current
+                Cerrar(Info.Socket.RemoteEndPoint)
+            Loop
+            If TypeOf List Is IDisposable Then
+                TryCast(List, IDisposable).Dispose()
+            End If
+        End SyncLock
     End Sub
 
     Public Sub EnviarDatos(ByVal IDCliente As IPEndPoint, ByVal Datos As String)
@@ -79,15 +83,17 @@ Public Class SocketThread
     Public Sub EnviarDatos(ByVal Datos As String)
         On Error Resume Next
         Dim Info As InfoDeUnCliente
-        Dim List As IEnumerator = Clientes.Values.GetEnumerator
+        SyncLock Me
+            Dim List As IEnumerator = Clientes.Values.GetEnumerator
 
-        Do While List.MoveNext
-            Info = List.Current
-            EnviarDatos(Info.Socket.RemoteEndPoint, Datos)
-        Loop
-        If TypeOf List Is IDisposable Then
-            TryCast(List, IDisposable).Dispose()
-        End If
+            Do While List.MoveNext
+                Info = List.Current
+                EnviarDatos(Info.Socket.RemoteEndPoint, Datos)
+            Loop
+            If TypeOf List Is IDisposable Then
+                TryCast(List, IDisposable).Dispose()
+            End If
+        End SyncLock
     End Sub
 
     Private Sub EsperarClientedb()
@@ -107,7 +113,7 @@ Public Class SocketThread
 
             RaiseEvent NuevaConexion(IDClienteActual)
 
-            InfoClienteConectado.Thread.Start()
+            InfoClienteConectado.Thread.Start(IDClienteActual)
         Loop
     End Sub
     Private Sub EsperarClienteCS()
@@ -127,7 +133,7 @@ Public Class SocketThread
 
             RaiseEvent NuevaConexion(IDClienteActual)
 
-            InfoClienteConectado.Thread.Start()
+            InfoClienteConectado.Thread.Start(IDClienteActual)
         Loop
     End Sub
 
@@ -145,62 +151,62 @@ Public Class SocketThread
         RV = 0
 
         For sentence = 0 To strSize
-            If Str(sentence).Substring(0, 2) = "--" Then
+            If Left(Str(sentence), 2) = "--" Then
                 Str(sentence) = Str(sentence).Substring(2)
             End If
-            If Str(sentence)(0) <> Nothing Then
-                If Str(sentence).Substring(0, 7).ToUpper = "SCFLINK" Then
+            If Str(sentence) <> "" AndAlso Str(sentence)(0) <> Nothing Then
+                If Left(Str(sentence), 7).ToUpper = "SCFLINK" Then
                     If Active() = True Then
                         EnviarDatos(IDReal, "GS Welcome!")
                     Else
                         EnviarDatos(IDReal, "GS Return!")
                     End If
-                ElseIf Str(sentence).Substring(0, 9).ToUpper = "SCFRELINK" Then
+                ElseIf Left(Str(sentence), 9).ToUpper = "SCFRELINK" Then
                     If Active() = True Then
                         EnviarDatos(IDReal, "GS Welcome!")
                     Else
                         EnviarDatos(IDReal, "GS Return!")
                     End If
-                ElseIf Str(sentence).Substring(0, 21).ToUpper = "SELECT SCFMASTERLEVEL" Then
+                ElseIf Left(Str(sentence), 21).ToUpper = "SELECT SCFMASTERLEVEL" Then
                     Dim Data As String = Get3Data(Str(sentence))
                     If Not Data.ToUpper = "FAIL" Then
                         EnviarDatos("SetMaster " & Data)
                     End If
-                ElseIf Str(sentence).Substring(0, 22).ToUpper = "SELECT SCFMASTERSKILLS" Then
+                ElseIf Left(Str(sentence), 22).ToUpper = "SELECT SCFMASTERSKILLS" Then
                     Dim Data As String = GetMasterSkillTree(Str(sentence))
                     If Not Data.ToUpper = "FAIL" Then
                         EnviarDatos("SetMasterSkills " & Data)
                     End If
-                ElseIf Str(sentence).Substring(0, 6).ToUpper = "UPDATE" Then
+                ElseIf Left(Str(sentence), 6).ToUpper = "UPDATE" Then
                     RV = UpdateSQL(Str(sentence))
                     If RV = -1 Then
                         strSize = strSize + 1
                         ResizeArray(Str, strSize)
                         Str(strSize) = Str(sentence)
                     End If
-                ElseIf Str(sentence).Substring(0, 4).ToUpper = "EXEC" Then
+                ElseIf Left(Str(sentence), 4).ToUpper = "EXEC" Then
                     RV = UpdateSQL(Str(sentence))
                     If RV = -1 Then
                         strSize = strSize + 1
                         ResizeArray(Str, strSize)
                         Str(strSize) = Str(sentence)
                     End If
-                ElseIf Str(sentence).Substring(0, 18).ToUpper = "SELECT SCFPCPOINTS" Then
+                ElseIf Left(Str(sentence), 18).ToUpper = "SELECT SCFPCPOINTS" Then
                     Dim Data As String = GetOneData(Str(sentence))
                     If Not Data.ToUpper = "FAIL" Then
                         EnviarDatos("SetPCPoints " & Data)
                     End If
-                ElseIf Str(sentence).Substring(0, 17).ToUpper = "SELECT SCFMARRIED" Then
+                ElseIf Left(Str(sentence), 17).ToUpper = "SELECT SCFMARRIED" Then
                     Dim Data As String = Get3Data(Str(sentence))
                     If Not Data.ToUpper = "FAIL" Then
                         EnviarDatos("SetMarry " & Data)
                     End If
-                ElseIf Str(sentence).Substring(0, 15).ToUpper = "SELECT SCFISVIP" Then
+                ElseIf Left(Str(sentence), 15).ToUpper = "SELECT SCFISVIP" Then
                     Dim Data As String = GetAccountExtraData(Str(sentence))
                     If Not Data.ToUpper = "FAIL" Then
                         EnviarDatos("SetAccountExData " & Data)
                     End If
-                ElseIf Str(sentence).Substring(0, 11).ToUpper = "SELECT NAME" Then
+                ElseIf Left(Str(sentence), 11).ToUpper = "SELECT NAME" Then
                     Dim Data As String = GetPlayerExtraData(Str(sentence))
                     If Not Data.ToUpper = "FAIL" Then
                         EnviarDatos("SetPlayerExData " & Data)
@@ -275,11 +281,11 @@ Public Class SocketThread
     Public Event DatosRecibidos(ByVal IDTerminal As IPEndPoint)
     Public Event ConexionTerminada(ByVal IDTerminal As IPEndPoint)
 
-    Private Sub LeerSocketCS()
+    Private Sub LeerSocketCS(ByVal IDCliente As Object)
         Dim B() As Byte
         Dim DatosLeidos As Integer = 0
 
-        Dim IDReal As IPEndPoint = IDClienteActual
+        Dim IDReal As IPEndPoint = IDCliente
         Dim Info As InfoDeUnCliente = Clientes(IDReal)
 
         Do While Info.Socket.Connected = True
@@ -302,9 +308,14 @@ Public Class SocketThread
                 DatosLeidos = Info.Socket.Receive(B, B.Length, SocketFlags.None)
 
                 If DatosLeidos > 0 AndAlso Info.AlreadyConnected = True Then
-                    Clientes(IDReal) = Info
+                    SyncLock Me
+                        Clientes(IDReal) = Info
+                    End SyncLock
                     Info.Socket.Send(CreateSendCS(IDReal, B))
                     RaiseEvent DatosRecibidos(IDReal)
+                ElseIf Info.Socket.Poll(0, SelectMode.SelectRead) AndAlso Info.Socket.Available = 0 Then
+                    RaiseEvent ConexionTerminada(IDReal)
+                    Exit Do
                 End If
             Catch ex As Exception
                 If Info.Socket.Connected = False Then
@@ -334,12 +345,12 @@ Public Class SocketThread
         Return toUnicodes
     End Function
 
-    Private Sub LeerSocketdb()
+    Private Sub LeerSocketdb(ByVal IDCliente As Object)
 
         Dim B() As Byte
         Dim DatosLeidos As Integer = 0
 
-        Dim IDReal As IPEndPoint = IDClienteActual
+        Dim IDReal As IPEndPoint = IDCliente
         Dim Info As InfoDeUnCliente = Clientes(IDReal)
 
         Do While Info.Socket.Connected = True
@@ -360,7 +371,9 @@ Public Class SocketThread
                 DatosLeidos = Info.Socket.Receive(B, B.Length, SocketFlags.None)
                 If DatosLeidos > 0 Then
                     Info.UltimosDatosRecibidos = ASCIIEncoding.UTF8.GetString(B)
-                    Clientes(IDReal) = Info
+                    SyncLock Me
+                        Clientes(IDReal) = Info
+                    End SyncLock
                     TextBoxSendMultiDimensional(PuertoDeEscucha, IDReal.ToString, Info.UltimosDatosRecibidos.Split(";"))
                     CreateSend(IDReal, Info.UltimosDatosRecibidos.Split(";"))
                     RaiseEvent DatosRecibidos(IDReal)
@@ -385,6 +398,7 @@ Public Class SocketThread
             If ToTextBox = True Then
                 TextBoxSendMultiDimensional(PuertoDeEscucha, IDCliente.ToString, New String() {"SCFCLOSED"})
             End If
+            Info.Socket.Close()
             Info.Thread.Abort()
         Catch ex As Exception
             SyncLock Me

@@ -33,8 +33,18 @@ Public Class ConnectServerTests
             Assert.Equal(New Byte() {&HC1, 22, &HF4, 3}, Reply.Take(4))
             Assert.Equal("127.0.0.1", Encoding.ASCII.GetString(Reply, 4, 16).TrimEnd(Chr(0)))
             Assert.Equal(55901, Reply(20) + Reply(21) * 256)
-            Setup.Release(Listener)
+            ' A client that leaves ends its link.
+            Dim Ended As New Threading.ManualResetEvent(False)
+            AddHandler Listener.ConexionTerminada, Sub(Id) Ended.Set()
+            Client.Close()
+            Assert.True(Ended.WaitOne(5000))
         End Using
+        ' Clients that connect at once each get the greeting on their own link.
+        Dim Clients As List(Of TcpClient) = Enumerable.Range(0, 8).Select(Function(i) New TcpClient("127.0.0.1", Port)).ToList()
+        For Each Other As TcpClient In Clients
+            Assert.Equal(New Byte() {&HC1, 4, 0, 1}, Setup.Receive(Other))
+        Next
+        Setup.Release(Listener)
     End Sub
 
     <Fact>
@@ -48,6 +58,10 @@ Public Class ConnectServerTests
         Form.ReloadCSServersToolStripMenuItem.PerformClick()
         Assert.Equal(New Byte() {&HC2, 0, 15, &HF4, 6, 0, 2, 1, 0, 0, &HCC, 40, 0, 0, &HCC}, SCFCS_Module.ConexionCS.SendServerInfo)
         Assert.Contains("Reloaded Server List", Form.RecvText.Text)
+        ' 63 visible servers make 259 bytes, which take both bytes of the length field.
+        ServerIni(Port, Enumerable.Range(0, 63).Select(Function(i) (i \ 20) & " " & (i Mod 20) & " 55901 1").ToArray())
+        Form.ReloadCSServersToolStripMenuItem.PerformClick()
+        Assert.Equal(New Byte() {&HC2, 1, 3, &HF4, 6, 0, 63}, SCFCS_Module.ConexionCS.SendServerInfo.Take(7))
     End Sub
 
 End Class

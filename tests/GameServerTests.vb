@@ -30,6 +30,20 @@ Public Class GameServerTests
         ' This machine's MAC is not in the table, so Active() is False.
         Assert.Equal("GS Return!", Setup.Ask(Client, "SCFLINK"))
         Assert.Equal("GS Return!", Setup.Ask(Client, "--SCFRELINK"))
+        ' A sentence shorter than a name, and the empty one after a trailing ";", get no answer.
+        Assert.Equal("GS Return!", Setup.Ask(Client, "SCF;SCFLINK;"))
+    End Sub
+
+    <Fact>
+    Public Sub ABusyPortStartsNoListener()
+        Dim Busy As New TcpListener(IPAddress.Any, 0)
+        Busy.Start()
+        Dim Other As New SocketThread
+        Other.PuertoDeEscucha = CType(Busy.LocalEndpoint, IPEndPoint).Port.ToString()
+        Other.Escuchardb()
+        ' The port is taken, so no accept thread starts (it would take each failed accept for a client).
+        Assert.Null(GetType(SocketThread).GetField("tcpThd", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Other))
+        Busy.Stop()
     End Sub
 
     <Fact>

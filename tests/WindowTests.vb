@@ -32,6 +32,10 @@ Public Class WindowTests
         Form.UpdateTextMethod("55814", "gs", New String() {"SCFCLOSED", "SCFCLOSED"})
         Assert.Equal("STANDBY MODE", Form.StatusBar.Text)
         Assert.Equal("0", Form.ConnectedNumber.Text)
+        ' Entries shorter than the names are logged or skipped, and the rest of the batch still runs.
+        Form.UpdateTextMethod("55814", "gs", New String() {"", "-", "--", "abc", "ABCDEFGH", "SCFLINK"})
+        Assert.Contains("{gs} ABCDEFGH", Form.RecvText.Text)
+        Assert.Equal("ACTIVE MODE", Form.StatusBar.Text)
     End Sub
 
     <Fact>
