@@ -60,39 +60,25 @@ Public Class SocketThread
 
     Public Sub Cerrar()
         On Error Resume Next
-        Dim Info As InfoDeUnCliente
         SyncLock Me
-            Dim List As IEnumerator = Clientes.Values.GetEnumerator
-
-            Do While List.MoveNext
-                Info = List.Current
+            For Each Info As InfoDeUnCliente In Clientes.Values
                 Cerrar(Info.Socket.RemoteEndPoint)
-            Loop
-            If TypeOf List Is IDisposable Then
-                TryCast(List, IDisposable).Dispose()
-            End If
+            Next
         End SyncLock
     End Sub
 
     Public Sub EnviarDatos(ByVal IDCliente As IPEndPoint, ByVal Datos As String)
         On Error Resume Next
         Dim Info As InfoDeUnCliente = Clientes(IDCliente)
-        Info.Socket.Send(ASCIIEncoding.UTF8.GetBytes(Datos))
+        Info.Socket.Send(Encoding.UTF8.GetBytes(Datos))
     End Sub
 
     Public Sub EnviarDatos(ByVal Datos As String)
         On Error Resume Next
-        Dim Info As InfoDeUnCliente
         SyncLock Me
-            Dim List As IEnumerator = Clientes.Values.GetEnumerator
-
-            Do While List.MoveNext
-                Info = List.Current
+            For Each Info As InfoDeUnCliente In Clientes.Values
                 EnviarDatos(Info.Socket.RemoteEndPoint, Datos)
-            Loop
-            If TypeOf List Is IDisposable Then
-                TryCast(List, IDisposable).Dispose()
-            End If
+            Next
         End SyncLock
     End Sub
 
@@ -262,7 +248,7 @@ Public Class SocketThread
         End Select
     End Function
 
-    Private Sub TextBoxSendMultiDimensional(ByVal Port As String, ByVal From As String, ByVal Data As String())
+    Private Sub TextBoxSendLines(ByVal Port As String, ByVal From As String, ByVal Data As String())
         On Error Resume Next
         If ShowLogs Then
             Dim Form1 As Form1 = My.Application.OpenForms("Form1")
@@ -301,7 +287,7 @@ Public Class SocketThread
                     Info.AlreadyConnected = True
 
                     TextBoxSend(PuertoDeEscucha, IDReal.ToString, "Connection Request...")
-                    Dim TempForReceive As Byte() = ASCIIEncoding.UTF8.GetBytes("")
+                    Dim TempForReceive As Byte() = Encoding.UTF8.GetBytes("")
                     Info.Socket.Receive(TempForReceive)
                 End If
                 ReDim B(Info.Socket.Available - 1)
@@ -328,21 +314,19 @@ Public Class SocketThread
     End Sub
 
     Function Unicodes(ByVal src As String) As String
-        Dim sjis As Encoding = Encoding.GetEncoding("iso8859-1")
-        Dim unicode As Encoding = Encoding.UTF8
+        Dim latin1 As Encoding = Encoding.GetEncoding("iso8859-1")
+        Dim utf8 As Encoding = Encoding.UTF8
 
-        Dim uni_bytes As Byte() = unicode.GetBytes(src)
-        Unicodes = sjis.GetString(uni_bytes)
-        Return Unicodes
+        Dim utf8_bytes As Byte() = utf8.GetBytes(src)
+        Return latin1.GetString(utf8_bytes)
     End Function
     Function toUnicodes(ByVal src As String) As String
-        Dim sjis As Encoding = Encoding.GetEncoding("iso8859-1")
-        Dim unicode As Encoding = Encoding.UTF8
+        Dim latin1 As Encoding = Encoding.GetEncoding("iso8859-1")
+        Dim utf8 As Encoding = Encoding.UTF8
 
-        Dim uni_bytes As Byte()
-        uni_bytes = sjis.GetBytes(src)
-        toUnicodes = unicode.GetString(uni_bytes)
-        Return toUnicodes
+        Dim utf8_bytes As Byte()
+        utf8_bytes = latin1.GetBytes(src)
+        Return utf8.GetString(utf8_bytes)
     End Function
 
     Private Sub LeerSocketdb(ByVal IDCliente As Object)
@@ -370,11 +354,11 @@ Public Class SocketThread
 
                 DatosLeidos = Info.Socket.Receive(B, B.Length, SocketFlags.None)
                 If DatosLeidos > 0 Then
-                    Info.UltimosDatosRecibidos = ASCIIEncoding.UTF8.GetString(B)
+                    Info.UltimosDatosRecibidos = Encoding.UTF8.GetString(B)
                     SyncLock Me
                         Clientes(IDReal) = Info
                     End SyncLock
-                    TextBoxSendMultiDimensional(PuertoDeEscucha, IDReal.ToString, Info.UltimosDatosRecibidos.Split(";"))
+                    TextBoxSendLines(PuertoDeEscucha, IDReal.ToString, Info.UltimosDatosRecibidos.Split(";"))
                     CreateSend(IDReal, Info.UltimosDatosRecibidos.Split(";"))
                     RaiseEvent DatosRecibidos(IDReal)
                 Else
@@ -396,7 +380,7 @@ Public Class SocketThread
 
         Try
             If ToTextBox = True Then
-                TextBoxSendMultiDimensional(PuertoDeEscucha, IDCliente.ToString, New String() {"SCFCLOSED"})
+                TextBoxSendLines(PuertoDeEscucha, IDCliente.ToString, New String() {"SCFCLOSED"})
             End If
             Info.Socket.Close()
             Info.Thread.Abort()
