@@ -119,7 +119,7 @@ Module Module1
 
     Public Function Get3Data(ByVal Query As String) As String
         Dim Builder As String
-        Dim Dataint As Char
+        Dim NullChar As Char
 
         Using serverConnection As New SqlClient.SqlConnection(ConnectionString)
 
@@ -139,10 +139,10 @@ Module Module1
 
                 Reader.Close()
                 serverConnection.Close()
-                ' Dataint is never set, so it holds the default Char, a NUL character. Every
+                ' NullChar is never set, so it holds the default Char, a NUL character. Every
                 ' successful result ends with it, and with no rows the result is that character
                 ' alone.
-                Builder += Dataint
+                Builder += NullChar
                 Return Builder
             Catch e As Exception
                 ' Errors go to the text box instead of being raised, so callers only see "Fail".
@@ -157,7 +157,7 @@ Module Module1
 
     Public Function GetOneData(ByVal Query As String) As String
         Dim Builder As String
-        Dim Dataint As Char
+        Dim NullChar As Char
 
         Using serverConnection As New SqlClient.SqlConnection(ConnectionString)
             Try
@@ -175,7 +175,7 @@ Module Module1
 
                 Reader.Close()
                 serverConnection.Close()
-                Builder += Dataint
+                Builder += NullChar
                 Return Builder
             Catch e As Exception
                 Form1.RecvText.Text &= TimeString() & "[RenvaNia] Error: " & e.Message & vbNewLine
@@ -188,7 +188,7 @@ Module Module1
 
     Public Function GetPlayerExtraData(ByVal Query As String) As String
         Dim Builder As String
-        Dim Dataint As Char
+        Dim NullChar As Char
 
         Using serverConnection As New SqlClient.SqlConnection(ConnectionString)
             Try
@@ -204,7 +204,7 @@ Module Module1
 
                 Reader.Close()
                 serverConnection.Close()
-                Builder += Dataint
+                Builder += NullChar
                 Return Builder
             Catch e As Exception
                 Form1.RecvText.Text &= TimeString() & "[RenvaNia] Error: " & e.Message & vbNewLine
@@ -215,7 +215,7 @@ Module Module1
 
     Public Function GetAccountExtraData(ByVal Query As String) As String
         Dim Builder As String
-        Dim Dataint As Char
+        Dim NullChar As Char
 
         Using serverConnection As New SqlClient.SqlConnection(ConnectionString)
             Try
@@ -234,7 +234,7 @@ Module Module1
 
                 Reader.Close()
                 serverConnection.Close()
-                Builder += Dataint
+                Builder += NullChar
                 Return Builder
             Catch e As Exception
                 Form1.RecvText.Text &= TimeString() & "[RenvaNia] Error: " & e.Message & vbNewLine
@@ -267,7 +267,7 @@ Module Module1
 
     Public Function GetMasterSkillTree(ByVal Query As String) As String
         Dim Builder As String
-        Dim Dataint As Char
+        Dim NullChar As Char
 
         Using serverConnection As New SqlClient.SqlConnection(ConnectionString)
             Try
@@ -290,7 +290,7 @@ Module Module1
 
                 Reader.Close()
                 serverConnection.Close()
-                Builder += Dataint
+                Builder += NullChar
                 Return Builder
             Catch e As Exception
                 Form1.RecvText.Text &= TimeString() & "[RenvaNia] Error: " & e.Message & vbNewLine
@@ -306,13 +306,13 @@ Module Module1
         ' The buffer also holds the terminating null, so values longer than 254 characters come
         ' back shortened.
         Dim Temps As String = Space(255)
-        Dim sPath As String = ""
-        Dim RangoA As Int32
+        Dim NoDefault As String = ""
+        Dim Copied As Int32
 
-        RangoA = GetPrivateProfileString(Section, Key, sPath, Temps, Len(Temps), IniPath)
+        Copied = GetPrivateProfileString(Section, Key, NoDefault, Temps, Len(Temps), IniPath)
         ' The API returns the number of characters copied, so this cuts the space padding off the
         ' 255 buffer. For example, a value "sa" gives 2 and the result "sa".
-        Temps = Temps.Substring(0, RangoA)
+        Temps = Temps.Substring(0, Copied)
 
         ' An empty string equals Nothing here. So a missing key, or a key with an empty value,
         ' both return DefaultValue.
@@ -333,7 +333,6 @@ Module Module1
 
         ElseIf result = MsgBoxResult.Cancel Then
             Return False
-        Else
         End If
 
     End Function
@@ -441,19 +440,19 @@ Module Module1
 
             Select Case Priority
                 Case 0
-                    Priority = 64
+                    Priority = ProcessPriorityClass.Idle
                 Case 1
-                    Priority = 16384
+                    Priority = ProcessPriorityClass.BelowNormal
                 Case 2
-                    Priority = 32
+                    Priority = ProcessPriorityClass.Normal
                 Case 3
-                    Priority = 32768
+                    Priority = ProcessPriorityClass.AboveNormal
                 Case 4
-                    Priority = 128
+                    Priority = ProcessPriorityClass.High
                 Case 5
-                    Priority = 256
+                    Priority = ProcessPriorityClass.RealTime
                 Case Else
-                    Priority = 32
+                    Priority = ProcessPriorityClass.Normal
             End Select
 
             ' The process is set to the configured level.
@@ -696,9 +695,9 @@ Module Module1
         Try
             If Not FreeAllProcess = True Then
                 'clean mine process
-                Dim ProcessName As Process = System.Diagnostics.Process.GetCurrentProcess()
+                Dim CurrentProcess As Process = System.Diagnostics.Process.GetCurrentProcess()
                 ' Passing -1 for both sizes asks Windows to trim the working set of that process.
-                SetProcessWorkingSetSize(ProcessName.Handle, -1, -1)
+                SetProcessWorkingSetSize(CurrentProcess.Handle, -1, -1)
             Else
 
                 Dim PSS As Process() = Process.GetProcesses
@@ -713,9 +712,9 @@ Module Module1
             End If
             ' Returns 1 on success and -1 if any call throws, including access being refused for
             ' another process's handle.
-            Return (1)
+            Return 1
         Catch ex As Exception
-            Return (-1)
+            Return -1
         End Try
     End Function
 
