@@ -1,6 +1,6 @@
 Imports RenvaNia
 
-''' <summary>Job 2: the game-server listener answers the ";"-separated requests of a game server.</summary>
+''' <summary>The game-server listener answers the ";"-separated requests of a game server.</summary>
 Public Class GameServerTests
     Implements IDisposable
 

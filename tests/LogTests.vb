@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports RenvaNia
 
-''' <summary>Job 6: the log box is saved to Log/RenvaNia d-m-yyyy.log beside the program.</summary>
+''' <summary>The log box is saved to Log/RenvaNia d-m-yyyy.log beside the program.</summary>
 Public Class LogTests
 
     Private Shared Function LogFile() As String
